@@ -1,0 +1,280 @@
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.IO
+Imports System.Security
+Imports System.Security.Cryptography
+Imports CodeSignTest.CodeSignLib
+Imports CodeSignTest.CryptoLib
+
+Module Module1
+
+    Public Enum Location
+        ZHUNAN = 1
+        TESTLAB_2F_5F = 2
+        TAIPEI = 3
+        HF_MID = 4
+        HF = 5
+        ZHUBEI = 6
+        OTHERS = 99
+    End Enum
+
+    Function Main() As Integer
+
+        Dim SourceFileList() As String
+        Dim AFile As String
+        Dim BFile As String
+        Dim CFile As String
+
+        Dim AESObj As AESAlgorithm
+        Dim SecStr As SecureString
+        Dim LocalIP As String
+        Dim sLocalIPLoc As Integer
+        Dim rspValue As Integer
+        Dim token As String
+        Dim LocalMacAddr As String
+
+        Dim sVersion As String = "1.0.0.10.02"
+        Dim host As String = ""
+        Dim port As String = "8443"
+        Dim Timeout As String = "600"
+        Dim email As String = "codesign.owner@example.com"
+
+        Dim msg As String
+        Dim account As String = ""
+        Dim accountPw As String = ""
+        Dim userAccount As String = ""
+        Dim bAccountFixed As Boolean = False
+        Dim codeSignTool As New CodeSign 'declare obj & memory allocate
+
+        userAccount = CodeSignTest.Module1.GetUserName()
+        LocalIP = ""
+        sLocalIPLoc = 0
+        rspValue = CodeSignTest.Module1.GetLocalIP(LocalIP, sLocalIPLoc)
+        If rspValue <= 0 Then
+            Return rspValue
+        End If
+        LocalMacAddr = CodeSignTest.Module1.GetMacAddress()
+
+        SourceFileList = Environment.GetCommandLineArgs()
+        If (SourceFileList.Length < 4) Then
+            Console.WriteLine("Command Argument is invalid.")
+            Console.WriteLine("CodeSign用法: ")
+            Console.WriteLine("")
+            Console.WriteLine("CodeSign ""User Id"" ""User Password"" ""A Bin檔案絕對路徑"" <""B Bin檔案絕對路徑""> <""C Bin檔案絕對路徑"">")
+            Return -1
+        End If
+
+        account = SourceFileList(1)
+        accountPw = SourceFileList(2)
+        AESObj = New AESAlgorithm()
+
+        If sLocalIPLoc = Location.ZHUNAN Or sLocalIPLoc = Location.TAIPEI Or sLocalIPLoc = Location.TESTLAB_2F_5F Or sLocalIPLoc = 99 Then
+            If account = "YOUR_ENCRYPTED_TOKEN" And accountPw = "" Then
+                account = AESObj.Decrypt(account)
+                If account <> "norronia8299_HF" Then
+                    Console.WriteLine("Token is invalid.")
+                    Return -11
+                End If
+
+                If (account = "norronia8299_HF") And accountPw = "" Then
+                    host = "192.168.1.129"
+                    account = "FFU_Tool"
+                    accountPw = "YOUR_FFU_TOOL_PASSWORD"
+                    bAccountFixed = True
+                End If
+            ElseIf account = "ProjectRobot" Then
+                host = "192.168.1.129"
+                accountPw = "YOUR_PROJECT_ROBOT_PASSWORD"
+                bAccountFixed = True
+            ElseIf account = "FFU_5008" And accountPw = "" Then
+                host = "192.168.1.129"
+                accountPw = "YOUR_FFU_50XX_PASSWORD"
+                bAccountFixed = True
+            ElseIf account = "FFU_5012" And accountPw = "" Then
+                host = "192.168.1.129"
+                accountPw = "YOUR_FFU_50XX_PASSWORD"
+                bAccountFixed = True
+            Else
+                host = "192.168.1.129"
+                bAccountFixed = False
+            End If
+        ElseIf sLocalIPLoc = Location.HF Or sLocalIPLoc = Location.HF_MID Then
+            If account = "YOUR_ENCRYPTED_TOKEN" And accountPw = "" Then
+                account = AESObj.Decrypt(account)
+                If account <> "norronia8299_HF" Then
+                    Console.WriteLine("Token is invalid.")
+                    Return -11
+                End If
+
+                If (account = "norronia8299_HF") And accountPw = "" Then
+                    host = "hf-codesign.example"
+                    account = "FFU_Tool_HF"
+                    accountPw = "YOUR_FFU_TOOL_HF_PASSWORD"
+                    bAccountFixed = True
+                End If
+            ElseIf (account = "ProjectRobot_HF") And accountPw = "" Then
+                host = "hf-codesign.example"
+                accountPw = "YOUR_PROJECT_ROBOT_HF_PASSWORD"
+                bAccountFixed = True
+            Else
+                host = "hf-codesign.example"
+                bAccountFixed = False
+            End If
+        End If
+
+        SecStr = codeSignTool.GetSecureStringObject(accountPw)
+
+        Timeout = "600"
+        email = "codesign.owner@example.com"
+
+
+        AFile = ""
+        BFile = ""
+        CFile = ""
+
+        If SourceFileList.Length >= 4 Then
+            AFile = SourceFileList(3)
+            If Not File.Exists(AFile) Then
+                Console.WriteLine("A Bin not exist.")
+                Return -11
+            End If
+        End If
+
+        If SourceFileList.Length >= 5 Then
+            BFile = SourceFileList(4)
+            If Not File.Exists(BFile) Then
+                Console.WriteLine("B Bin not exist.")
+                Return -11
+            End If
+        End If
+
+        If SourceFileList.Length >= 6 Then
+            CFile = SourceFileList(5)
+            If Not File.Exists(CFile) Then
+                Console.WriteLine("C Bin not exist.")
+                Return -11
+            End If
+        End If
+        Console.WriteLine("Version: " + sVersion)
+        Do While (1)
+            rspValue = codeSignTool.Init(host, port, Timeout)
+
+            If rspValue <> 0 Then
+                Console.WriteLine("Initial Fail, ret: " & rspValue.ToString())
+                codeSignTool.Destroy() 'no matter success or fail, object need to free
+                Return rspValue
+            End If
+
+            Console.WriteLine("Init CodeSign Pass.")
+
+            rspValue = codeSignTool.AutoCodeSign(sVersion, account, SecStr, bAccountFixed, userAccount, LocalIP, LocalMacAddr, email, sLocalIPLoc, AFile, BFile, CFile)
+
+            If rspValue <> -7 Then
+                Exit Do
+            End If
+        Loop
+
+        If rspValue <> 0 Then
+            Console.WriteLine("AutoCodeSign Fail, ret: " + rspValue.ToString())
+            codeSignTool.Destroy()
+            Return rspValue
+        End If
+
+        Console.WriteLine("AutoCodeSign Pass.")
+
+
+        rspValue = codeSignTool.Destroy()
+        If rspValue <> 0 Then
+            Console.WriteLine("Free Resource Fail, ret: " + rspValue.ToString())
+            Return rspValue
+        End If
+
+        Return 0
+    End Function
+
+
+    Public Function GetUserName() As String
+
+        Dim strUserAccount As String
+
+        strUserAccount = System.Environment.UserName
+
+        Return strUserAccount
+
+    End Function
+
+
+    Public Function GetLocalIP(ByRef PC_IP As String, ByRef Location As Integer)
+
+        Dim host As IPHostEntry = Dns.GetHostEntry(Dns.GetHostName)
+        Dim iLocation As Integer = 0
+        Dim i As Integer = 0
+
+
+        For Each ip2 As IPAddress In host.AddressList
+
+            i = i + 1
+
+            If ip2.AddressFamily = AddressFamily.InterNetwork Then
+
+                iLocation = IsPrivateIP(ip2.ToString())
+
+                If iLocation < 0 And i = host.AddressList.Count Then
+                    Return -19
+                End If
+
+                If iLocation = 99 And i = host.AddressList.Count Then
+                    Return -18
+                End If
+
+                If iLocation > 0 Then
+                    PC_IP = ip2.ToString()
+                    Location = iLocation
+                    Return iLocation
+                End If
+            End If
+        Next
+        Return -20
+    End Function
+
+
+    Public Function IsPrivateIP(ByVal CheckIP As String) As Integer
+
+        Dim num_format_ip1, num_format_ip2 As Integer
+
+        num_format_ip1 = CInt(CheckIP.Substring(0, CheckIP.IndexOf(".")))
+        num_format_ip2 = CInt(CheckIP.Substring(CheckIP.IndexOf(".") + 1).Substring(0, CheckIP.IndexOf(".")))
+
+        Select Case num_format_ip1
+            Case 192
+                If num_format_ip2 = 168 Then
+                    Return 1
+                End If
+            Case 172
+                If num_format_ip2 = 20 Or num_format_ip2 = 21 Or num_format_ip2 = 22 Or num_format_ip2 = 23 Or num_format_ip2 = 25 Or num_format_ip2 = 26 Or num_format_ip2 = 27 Or num_format_ip2 = 29 Or num_format_ip2 = 30 Then
+                    Return 2
+                End If
+                If num_format_ip2 = 17 Or num_format_ip2 = 18 Then
+                    Return 3
+                End If
+                If num_format_ip2 = 28 Then
+                    Return 4
+                End If
+            Case 10
+                If num_format_ip2 = 86 Then
+                    Return 5
+                End If
+            Case Else
+                Return 99
+        End Select
+
+        Return -1
+    End Function
+
+    Function GetMacAddress()
+        Dim nics As System.Net.NetworkInformation.NetworkInterface() = System.Net.NetworkInformation.NetworkInterface.GetAllNetworkInterfaces()
+        Dim macStr As String = nics(0).GetPhysicalAddress().ToString()
+        Return macStr
+    End Function
+
+End Module
