@@ -122,6 +122,10 @@ Module Module1
             End If
         End If
 
+        If My.Settings.CodeSignServerIP <> "" Then
+            host = My.Settings.CodeSignServerIP
+        End If
+
         SecStr = codeSignTool.GetSecureStringObject(accountPw)
 
         Timeout = "600"
