@@ -158,6 +158,8 @@ Public Class CodeSign
         ' their own reference to it.
         mut = New Mutex()
 
+        System.Net.ServicePointManager.ServerCertificateValidationCallback = AddressOf ValidateCertificate
+
         Auth_state = False
         Init_state = True
 
@@ -387,7 +389,7 @@ Public Class CodeSign
         ' The boundary is made unique per call by appending the current tick count in hex.
         Dim boundary As String = "----WebKitFormBoundary" + DateTime.Now.Ticks.ToString("x")
         Dim boundarybytes As Byte()
-        Dim newLine As String = System.Environment.NewLine
+        Dim newLine As String = vbCrLf
         ' Each delimiter starts with a line break. That break ends the previous part, and before
         ' the first part it is allowed as preamble.
         boundarybytes = System.Text.Encoding.ASCII.GetBytes(newLine + "--" + boundary + newLine)
@@ -622,7 +624,9 @@ Public Class CodeSign
         SvrChecksum(2) = SigData(46)
         SvrChecksum(3) = SigData(47)
 
-        ' Bytes 21 and 44–47 are zeroed so the local CRC covers the image with those fields empty.
+        ' The signed image is kept as downloaded for saving. Bytes 21 and 44–47 are zeroed in
+        ' SigData so the local CRC covers the image with those fields empty.
+        Dim SignedImage As Byte() = SigData.Clone()
         SigData(21) = 0
         SigData(44) = 0
         SigData(45) = 0
@@ -641,7 +645,7 @@ Public Class CodeSign
 
         ' Writes beside the source file as FilePath + ".sig.bin". The source file itself is never
         ' modified.
-        fileWriteRet = WriteDataBufToFile(FilePath, SigData)
+        fileWriteRet = WriteDataBufToFile(FilePath, SignedImage)
 
         If fileWriteRet = False Then
             Return VB_WRITE_DATA_FAILED
