@@ -555,10 +555,9 @@ Public Class CodeSign
         ' A missing or locked file throws here. AutoCodeSign turns that into
         ' VB_RUN_EXCEPTION_FAILED.
         fs = New FileStream(FilePath, FileMode.Open, FileAccess.Read)
-        ' A VB array bound is the upper index, so the buffer is one byte longer than the file.
-        ' Reading Length - 1 bytes fills everything except a final zero byte.
-        FileData = New Byte(fs.Length) {}
-        bytesRead = fs.Read(FileData, 0, FileData.Length - 1)
+        ' A VB array bound is the upper index, so Length - 1 gives a buffer as long as the file.
+        FileData = New Byte(fs.Length - 1) {}
+        bytesRead = fs.Read(FileData, 0, FileData.Length)
         fs.Close()
 
 

@@ -45,10 +45,10 @@ Public Class CodeSignSessionTests
         For Each source As String In {aFile, bFile}
             Dim uploaded As Byte() = File.ReadAllBytes(source)
             Dim signed As Byte() = File.ReadAllBytes(source & ".sig.bin")
-            ' The uploaded image, flagged in byte 21, followed by the stand-in's signature.
+            ' The uploaded image, flagged in byte 21, followed by the stand-in's 64-byte P-256 signature.
             uploaded(21) = 1
             Array.Copy(signed, 44, uploaded, 44, 4)
-            Assert.True(signed.Length > uploaded.Length + 1)
+            Assert.Equal(uploaded.Length + 64, signed.Length)
             Assert.Equal(uploaded, signed.Take(uploaded.Length))
             ' The signed image keeps its CRC in bytes 44-47, most significant byte first.
             Dim unstamped As Byte() = CType(signed.Clone(), Byte())
