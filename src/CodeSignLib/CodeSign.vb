@@ -314,7 +314,7 @@ Public Class CodeSign
 
             ' The field names here match those that SendFileToCodeSign sends as multipart
             ' parameters.
-            sData = "user_id=" + UID + "&user_password=" + UserPwd + "&pc_userid=" + PC_UserId + "&pc_ip=" + PC_IP + "&pc_mac_addr=" + PC_Mac_Addr
+            sData = "user_id=" + WebUtility.UrlEncode(UID) + "&user_password=" + WebUtility.UrlEncode(UserPwd) + "&pc_userid=" + WebUtility.UrlEncode(PC_UserId) + "&pc_ip=" + WebUtility.UrlEncode(PC_IP) + "&pc_mac_addr=" + WebUtility.UrlEncode(PC_Mac_Addr)
 
             byte1 = Encoding.UTF8.GetBytes(sData)
             With Request

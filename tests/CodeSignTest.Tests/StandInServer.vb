@@ -6,7 +6,8 @@ Public Class StandInServer
     Implements IDisposable
 
     Public Const UserId As String = "tester"
-    Public Const Password As String = "tester-password"
+    ' With characters that a form body must encode.
+    Public Const Password As String = "tester&pass+word=100%"
     Public ReadOnly Port As String
     Private ReadOnly server As Process
 
