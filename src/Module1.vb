@@ -213,6 +213,7 @@ Module Module1
         Dim host As IPHostEntry = Dns.GetHostEntry(Dns.GetHostName)
         Dim iLocation As Integer = 0
         Dim i As Integer = 0
+        Dim publicIP As String = ""
 
 
         For Each ip2 As IPAddress In host.AddressList
@@ -223,21 +224,29 @@ Module Module1
 
                 iLocation = IsPrivateIP(ip2.ToString())
 
-                If iLocation < 0 And i = host.AddressList.Count Then
+                If iLocation < 0 And i = host.AddressList.Count And publicIP = "" Then
                     Return -19
                 End If
 
-                If iLocation = 99 And i = host.AddressList.Count Then
+                If iLocation = 99 And i = host.AddressList.Count And publicIP = "" Then
                     Return -18
                 End If
 
-                If iLocation > 0 Then
+                ' A public address is used only when no site address follows it.
+                If iLocation = 99 And publicIP = "" Then
+                    publicIP = ip2.ToString()
+                ElseIf iLocation > 0 And iLocation <> 99 Then
                     PC_IP = ip2.ToString()
                     Location = iLocation
                     Return iLocation
                 End If
             End If
         Next
+        If publicIP <> "" Then
+            PC_IP = publicIP
+            Location = 99
+            Return 99
+        End If
         Return -20
     End Function
 
