@@ -335,6 +335,7 @@ Public Class CodeSign
 
             stream = Request.GetRequestStream()
             stream.Write(byte1, 0, byte1.Length)
+            stream.Close()
 
             ' The response cookies are stored in the shared jar so HttpUploadFile can send them
             ' back on uploads.
@@ -355,6 +356,7 @@ Public Class CodeSign
                 Auth_state = True
             Else
                 Auth_state = False
+                sr.Close()
                 Return VB_LOGIN_FAILED
             End If
 
@@ -612,8 +614,11 @@ Public Class CodeSign
         End If
 
         ' The signed image is fetched by the upload name plus ".sig.bin". If the fetch fails,
-        ' GetURLDataBin returns Nothing, and the indexing below throws.
+        ' GetURLDataBin returns Nothing, which is reported as an empty response.
         SigData = GetURLDataBin("https://" + CodeSignServer_IP + ":" + CodeSignServer_Port + "/codesign/data/" + ReturnFilePath + ".sig.bin")
+        If SigData Is Nothing Then
+            Return VB_RESP_EMPTY
+        End If
 
         'Checksum these sigdata
         ReDim SvrChecksum(4)
@@ -999,7 +1004,7 @@ Public Class CodeSign
 
 
         Catch e As Exception
-            ' Covers exceptions from file access, short images, failed downloads and decryption,
+            ' Covers exceptions from file access, short images and decryption,
             ' all reported as one code.
             Return VB_RUN_EXCEPTION_FAILED
         Finally
