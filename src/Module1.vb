@@ -61,19 +61,19 @@ Module Module1
             Console.WriteLine("CodeSign用法: ")
             Console.WriteLine("")
             Console.WriteLine("CodeSign ""User Id"" ""User Password"" ""A Bin檔案絕對路徑"" <""B Bin檔案絕對路徑""> <""C Bin檔案絕對路徑"">")
-            Return -1
+            Return CodeSign.VB_ARGU_INVALID
         End If
 
         account = SourceFileList(1)
         accountPw = SourceFileList(2)
         AESObj = New AESAlgorithm()
 
-        If sLocalIPLoc = Location.ZHUNAN Or sLocalIPLoc = Location.TAIPEI Or sLocalIPLoc = Location.TESTLAB_2F_5F Or sLocalIPLoc = 99 Then
+        If sLocalIPLoc = Location.ZHUNAN Or sLocalIPLoc = Location.TAIPEI Or sLocalIPLoc = Location.TESTLAB_2F_5F Or sLocalIPLoc = Location.OTHERS Then
             If account = "YOUR_ENCRYPTED_TOKEN" And accountPw = "" Then
                 account = AESObj.Decrypt(account)
                 If account <> "norronia8299_HF" Then
                     Console.WriteLine("Token is invalid.")
-                    Return -11
+                    Return CodeSign.VB_TOKEN_INVALID
                 End If
 
                 If (account = "norronia8299_HF") And accountPw = "" Then
@@ -103,7 +103,7 @@ Module Module1
                 account = AESObj.Decrypt(account)
                 If account <> "norronia8299_HF" Then
                     Console.WriteLine("Token is invalid.")
-                    Return -11
+                    Return CodeSign.VB_TOKEN_INVALID
                 End If
 
                 If (account = "norronia8299_HF") And accountPw = "" Then
@@ -140,7 +140,7 @@ Module Module1
             AFile = SourceFileList(3)
             If Not File.Exists(AFile) Then
                 Console.WriteLine("A Bin not exist.")
-                Return -11
+                Return CodeSign.VB_BIN_FILE_NOT_EXIST
             End If
         End If
 
@@ -148,7 +148,7 @@ Module Module1
             BFile = SourceFileList(4)
             If Not File.Exists(BFile) Then
                 Console.WriteLine("B Bin not exist.")
-                Return -11
+                Return CodeSign.VB_BIN_FILE_NOT_EXIST
             End If
         End If
 
@@ -156,14 +156,14 @@ Module Module1
             CFile = SourceFileList(5)
             If Not File.Exists(CFile) Then
                 Console.WriteLine("C Bin not exist.")
-                Return -11
+                Return CodeSign.VB_BIN_FILE_NOT_EXIST
             End If
         End If
         Console.WriteLine("Version: " + sVersion)
         Do While (1)
             rspValue = codeSignTool.Init(host, port, Timeout)
 
-            If rspValue <> 0 Then
+            If rspValue <> CodeSign.VB_SUCCESS Then
                 Console.WriteLine("Initial Fail, ret: " & rspValue.ToString())
                 codeSignTool.Destroy() 'no matter success or fail, object need to free
                 Return rspValue
@@ -173,12 +173,12 @@ Module Module1
 
             rspValue = codeSignTool.AutoCodeSign(sVersion, account, SecStr, bAccountFixed, userAccount, LocalIP, LocalMacAddr, email, sLocalIPLoc, AFile, BFile, CFile)
 
-            If rspValue <> -7 Then
+            If rspValue <> CodeSign.VB_SESSION_TIMEOUT Then
                 Exit Do
             End If
         Loop
 
-        If rspValue <> 0 Then
+        If rspValue <> CodeSign.VB_SUCCESS Then
             Console.WriteLine("AutoCodeSign Fail, ret: " + rspValue.ToString())
             codeSignTool.Destroy()
             Return rspValue
@@ -188,12 +188,12 @@ Module Module1
 
 
         rspValue = codeSignTool.Destroy()
-        If rspValue <> 0 Then
+        If rspValue <> CodeSign.VB_SUCCESS Then
             Console.WriteLine("Free Resource Fail, ret: " + rspValue.ToString())
             Return rspValue
         End If
 
-        Return 0
+        Return CodeSign.VB_SUCCESS
     End Function
 
 
@@ -208,7 +208,7 @@ Module Module1
     End Function
 
 
-    Public Function GetLocalIP(ByRef PC_IP As String, ByRef Location As Integer)
+    Public Function GetLocalIP(ByRef PC_IP As String, ByRef LocationId As Integer) As Integer
 
         Dim host As IPHostEntry = Dns.GetHostEntry(Dns.GetHostName)
         Dim iLocation As Integer = 0
@@ -225,29 +225,29 @@ Module Module1
                 iLocation = IsPrivateIP(ip2.ToString())
 
                 If iLocation < 0 And i = host.AddressList.Count And publicIP = "" Then
-                    Return -19
+                    Return CodeSign.VB_USER_PC_IP_ADDR_UNRECOGNIZED
                 End If
 
-                If iLocation = 99 And i = host.AddressList.Count And publicIP = "" Then
-                    Return -18
+                If iLocation = Location.OTHERS And i = host.AddressList.Count And publicIP = "" Then
+                    Return CodeSign.VB_USER_PC_IP_ADDR_INVALID
                 End If
 
                 ' A public address is used only when no site address follows it.
-                If iLocation = 99 And publicIP = "" Then
+                If iLocation = Location.OTHERS And publicIP = "" Then
                     publicIP = ip2.ToString()
-                ElseIf iLocation > 0 And iLocation <> 99 Then
+                ElseIf iLocation > 0 And iLocation <> Location.OTHERS Then
                     PC_IP = ip2.ToString()
-                    Location = iLocation
+                    LocationId = iLocation
                     Return iLocation
                 End If
             End If
         Next
         If publicIP <> "" Then
             PC_IP = publicIP
-            Location = 99
-            Return 99
+            LocationId = Location.OTHERS
+            Return Location.OTHERS
         End If
-        Return -20
+        Return CodeSign.VB_USER_PC_GET_LOCAL_IP_FAIL
     End Function
 
 
@@ -261,24 +261,24 @@ Module Module1
         Select Case num_format_ip1
             Case 192
                 If num_format_ip2 = 168 Then
-                    Return 1
+                    Return Location.ZHUNAN
                 End If
             Case 172
                 If num_format_ip2 = 20 Or num_format_ip2 = 21 Or num_format_ip2 = 22 Or num_format_ip2 = 23 Or num_format_ip2 = 25 Or num_format_ip2 = 26 Or num_format_ip2 = 27 Or num_format_ip2 = 29 Or num_format_ip2 = 30 Then
-                    Return 2
+                    Return Location.TESTLAB_2F_5F
                 End If
                 If num_format_ip2 = 17 Or num_format_ip2 = 18 Then
-                    Return 3
+                    Return Location.TAIPEI
                 End If
                 If num_format_ip2 = 28 Then
-                    Return 4
+                    Return Location.HF_MID
                 End If
             Case 10
                 If num_format_ip2 = 86 Then
-                    Return 5
+                    Return Location.HF
                 End If
             Case Else
-                Return 99
+                Return Location.OTHERS
         End Select
 
         Return -1
