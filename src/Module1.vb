@@ -30,7 +30,6 @@ Module Module1
         Dim LocalIP As String
         Dim sLocalIPLoc As Integer
         Dim rspValue As Integer
-        Dim token As String
         Dim LocalMacAddr As String
 
         Dim sVersion As String = "1.0.0.10.02"
@@ -39,21 +38,20 @@ Module Module1
         Dim Timeout As String = "600"
         Dim email As String = "codesign.owner@example.com"
 
-        Dim msg As String
         Dim account As String = ""
         Dim accountPw As String = ""
         Dim userAccount As String = ""
         Dim bAccountFixed As Boolean = False
         Dim codeSignTool As New CodeSign 'declare obj & memory allocate
 
-        userAccount = CodeSignTest.Module1.GetUserName()
+        userAccount = GetUserName()
         LocalIP = ""
         sLocalIPLoc = 0
-        rspValue = CodeSignTest.Module1.GetLocalIP(LocalIP, sLocalIPLoc)
+        rspValue = GetLocalIP(LocalIP, sLocalIPLoc)
         If rspValue <= 0 Then
             Return rspValue
         End If
-        LocalMacAddr = CodeSignTest.Module1.GetMacAddress()
+        LocalMacAddr = GetMacAddress()
 
         SourceFileList = Environment.GetCommandLineArgs()
         If (SourceFileList.Length < 4) Then
@@ -160,7 +158,7 @@ Module Module1
             End If
         End If
         Console.WriteLine("Version: " + sVersion)
-        Do While (1)
+        Do While True
             rspValue = codeSignTool.Init(host, port, Timeout)
 
             If rspValue <> CodeSign.VB_SUCCESS Then
