@@ -20,7 +20,7 @@ Module Module1
 
     Function Main() As Integer
 
-        Dim SourceFileList() As String
+        Dim CommandArgs() As String
         Dim AFile As String
         Dim BFile As String
         Dim CFile As String
@@ -28,7 +28,7 @@ Module Module1
         Dim AESObj As AESAlgorithm
         Dim SecStr As SecureString
         Dim LocalIP As String
-        Dim sLocalIPLoc As Integer
+        Dim LocalIPLoc As Integer
         Dim rspValue As Integer
         Dim LocalMacAddr As String
 
@@ -46,15 +46,15 @@ Module Module1
 
         userAccount = GetUserName()
         LocalIP = ""
-        sLocalIPLoc = 0
-        rspValue = GetLocalIP(LocalIP, sLocalIPLoc)
+        LocalIPLoc = 0
+        rspValue = GetLocalIP(LocalIP, LocalIPLoc)
         If rspValue <= 0 Then
             Return rspValue
         End If
         LocalMacAddr = GetMacAddress()
 
-        SourceFileList = Environment.GetCommandLineArgs()
-        If (SourceFileList.Length < 4) Then
+        CommandArgs = Environment.GetCommandLineArgs()
+        If (CommandArgs.Length < 4) Then
             Console.WriteLine("Command Argument is invalid.")
             Console.WriteLine("CodeSign用法: ")
             Console.WriteLine("")
@@ -62,11 +62,11 @@ Module Module1
             Return CodeSign.VB_ARGU_INVALID
         End If
 
-        account = SourceFileList(1)
-        accountPw = SourceFileList(2)
+        account = CommandArgs(1)
+        accountPw = CommandArgs(2)
         AESObj = New AESAlgorithm()
 
-        If sLocalIPLoc = Location.ZHUNAN Or sLocalIPLoc = Location.TAIPEI Or sLocalIPLoc = Location.TESTLAB_2F_5F Or sLocalIPLoc = Location.OTHERS Then
+        If LocalIPLoc = Location.ZHUNAN Or LocalIPLoc = Location.TAIPEI Or LocalIPLoc = Location.TESTLAB_2F_5F Or LocalIPLoc = Location.OTHERS Then
             If account = "YOUR_ENCRYPTED_TOKEN" And accountPw = "" Then
                 account = AESObj.Decrypt(account)
                 If account <> "norronia8299_HF" Then
@@ -96,7 +96,7 @@ Module Module1
                 host = "192.168.1.129"
                 bAccountFixed = False
             End If
-        ElseIf sLocalIPLoc = Location.HF Or sLocalIPLoc = Location.HF_MID Then
+        ElseIf LocalIPLoc = Location.HF Or LocalIPLoc = Location.HF_MID Then
             If account = "YOUR_ENCRYPTED_TOKEN" And accountPw = "" Then
                 account = AESObj.Decrypt(account)
                 If account <> "norronia8299_HF" Then
@@ -134,24 +134,24 @@ Module Module1
         BFile = ""
         CFile = ""
 
-        If SourceFileList.Length >= 4 Then
-            AFile = SourceFileList(3)
+        If CommandArgs.Length >= 4 Then
+            AFile = CommandArgs(3)
             If Not File.Exists(AFile) Then
                 Console.WriteLine("A Bin not exist.")
                 Return CodeSign.VB_BIN_FILE_NOT_EXIST
             End If
         End If
 
-        If SourceFileList.Length >= 5 Then
-            BFile = SourceFileList(4)
+        If CommandArgs.Length >= 5 Then
+            BFile = CommandArgs(4)
             If Not File.Exists(BFile) Then
                 Console.WriteLine("B Bin not exist.")
                 Return CodeSign.VB_BIN_FILE_NOT_EXIST
             End If
         End If
 
-        If SourceFileList.Length >= 6 Then
-            CFile = SourceFileList(5)
+        If CommandArgs.Length >= 6 Then
+            CFile = CommandArgs(5)
             If Not File.Exists(CFile) Then
                 Console.WriteLine("C Bin not exist.")
                 Return CodeSign.VB_BIN_FILE_NOT_EXIST
@@ -169,7 +169,7 @@ Module Module1
 
             Console.WriteLine("Init CodeSign Pass.")
 
-            rspValue = codeSignTool.AutoCodeSign(sVersion, account, SecStr, bAccountFixed, userAccount, LocalIP, LocalMacAddr, email, sLocalIPLoc, AFile, BFile, CFile)
+            rspValue = codeSignTool.AutoCodeSign(sVersion, account, SecStr, bAccountFixed, userAccount, LocalIP, LocalMacAddr, email, LocalIPLoc, AFile, BFile, CFile)
 
             If rspValue <> CodeSign.VB_SESSION_TIMEOUT Then
                 Exit Do
@@ -214,13 +214,13 @@ Module Module1
         Dim publicIP As String = ""
 
 
-        For Each ip2 As IPAddress In host.AddressList
+        For Each ip As IPAddress In host.AddressList
 
             i = i + 1
 
-            If ip2.AddressFamily = AddressFamily.InterNetwork Then
+            If ip.AddressFamily = AddressFamily.InterNetwork Then
 
-                iLocation = IsPrivateIP(ip2.ToString())
+                iLocation = IsPrivateIP(ip.ToString())
 
                 If iLocation < 0 And i = host.AddressList.Count And publicIP = "" Then
                     Return CodeSign.VB_USER_PC_IP_ADDR_UNRECOGNIZED
@@ -232,9 +232,9 @@ Module Module1
 
                 ' A public address is used only when no site address follows it.
                 If iLocation = Location.OTHERS And publicIP = "" Then
-                    publicIP = ip2.ToString()
+                    publicIP = ip.ToString()
                 ElseIf iLocation > 0 And iLocation <> Location.OTHERS Then
-                    PC_IP = ip2.ToString()
+                    PC_IP = ip.ToString()
                     LocationId = iLocation
                     Return iLocation
                 End If
@@ -251,28 +251,28 @@ Module Module1
 
     Public Function IsPrivateIP(ByVal CheckIP As String) As Integer
 
-        Dim num_format_ip1, num_format_ip2 As Integer
+        Dim firstOctet, secondOctet As Integer
 
-        num_format_ip1 = CInt(CheckIP.Substring(0, CheckIP.IndexOf(".")))
-        num_format_ip2 = CInt(CheckIP.Substring(CheckIP.IndexOf(".") + 1).Substring(0, CheckIP.IndexOf(".")))
+        firstOctet = CInt(CheckIP.Substring(0, CheckIP.IndexOf(".")))
+        secondOctet = CInt(CheckIP.Substring(CheckIP.IndexOf(".") + 1).Substring(0, CheckIP.IndexOf(".")))
 
-        Select Case num_format_ip1
+        Select Case firstOctet
             Case 192
-                If num_format_ip2 = 168 Then
+                If secondOctet = 168 Then
                     Return Location.ZHUNAN
                 End If
             Case 172
-                If num_format_ip2 = 20 Or num_format_ip2 = 21 Or num_format_ip2 = 22 Or num_format_ip2 = 23 Or num_format_ip2 = 25 Or num_format_ip2 = 26 Or num_format_ip2 = 27 Or num_format_ip2 = 29 Or num_format_ip2 = 30 Then
+                If secondOctet = 20 Or secondOctet = 21 Or secondOctet = 22 Or secondOctet = 23 Or secondOctet = 25 Or secondOctet = 26 Or secondOctet = 27 Or secondOctet = 29 Or secondOctet = 30 Then
                     Return Location.TESTLAB_2F_5F
                 End If
-                If num_format_ip2 = 17 Or num_format_ip2 = 18 Then
+                If secondOctet = 17 Or secondOctet = 18 Then
                     Return Location.TAIPEI
                 End If
-                If num_format_ip2 = 28 Then
+                If secondOctet = 28 Then
                     Return Location.HF_MID
                 End If
             Case 10
-                If num_format_ip2 = 86 Then
+                If secondOctet = 86 Then
                     Return Location.HF
                 End If
             Case Else
