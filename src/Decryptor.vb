@@ -7,13 +7,13 @@ Public Class Decryptor
 
     Function Decrypt(ByVal strPassword As String) As String
 
-        Dim passPhrase As String = "YOUR_AES_KEY_16B"
-        Dim saltValue As String = "YOUR_AES_IV_16BY"
+        Dim key As String = "YOUR_AES_KEY_16B"
+        Dim initVector As String = "YOUR_AES_IV_16BY"
 
         Dim Bytes() As Byte = Convert.FromBase64String(strPassword)
         Dim memStream As MemoryStream = New MemoryStream
         Dim aesProvider As AesCryptoServiceProvider = New AesCryptoServiceProvider
-        Dim decryptStream As CryptoStream = New CryptoStream(memStream, aesProvider.CreateDecryptor(System.Text.Encoding.UTF8.GetBytes(passPhrase), System.Text.Encoding.UTF8.GetBytes(saltValue)), CryptoStreamMode.Write)
+        Dim decryptStream As CryptoStream = New CryptoStream(memStream, aesProvider.CreateDecryptor(System.Text.Encoding.UTF8.GetBytes(key), System.Text.Encoding.UTF8.GetBytes(initVector)), CryptoStreamMode.Write)
 
         decryptStream.Write(Bytes, 0, Bytes.Length)
         decryptStream.FlushFinalBlock()

@@ -236,7 +236,7 @@ Public Class CodeSign
         Try
 
             Dim sData As String
-            Dim byte1 As Byte()
+            Dim formBytes As Byte()
             Dim stream As System.IO.Stream
 
             Dim Tokens As String()
@@ -316,7 +316,7 @@ Public Class CodeSign
             ' parameters.
             sData = "user_id=" + WebUtility.UrlEncode(UID) + "&user_password=" + WebUtility.UrlEncode(UserPwd) + "&pc_userid=" + WebUtility.UrlEncode(PC_UserId) + "&pc_ip=" + WebUtility.UrlEncode(PC_IP) + "&pc_mac_addr=" + WebUtility.UrlEncode(PC_Mac_Addr)
 
-            byte1 = Encoding.UTF8.GetBytes(sData)
+            formBytes = Encoding.UTF8.GetBytes(sData)
             With Request
                 .KeepAlive = True
                 ' HTTP/1.0 with an explicit ContentLength, so the form body is sent unchunked.
@@ -325,7 +325,7 @@ Public Class CodeSign
                 .Method = "POST"
                 .AllowAutoRedirect = False
                 .ContentType = "application/x-www-form-urlencoded"
-                .ContentLength = byte1.Length
+                .ContentLength = formBytes.Length
                 .CookieContainer = CookieJar
                 ' 300000 ms is a five-minute limit for the request.
                 .Timeout = 300000
@@ -334,7 +334,7 @@ Public Class CodeSign
             stream = Request.GetRequestStream()
 
             stream = Request.GetRequestStream()
-            stream.Write(byte1, 0, byte1.Length)
+            stream.Write(formBytes, 0, formBytes.Length)
             stream.Close()
 
             ' The response cookies are stored in the shared jar so HttpUploadFile can send them
@@ -436,13 +436,13 @@ Public Class CodeSign
             ' The filename header tells the server which name to store the upload under.
             ' SendFileToCodeSign later downloads the result by that same name.
             Dim headerTemplate As String = "Content-Disposition: form-data; name=""{0}""; filename=""{1}""{2}Content-Type: {3}{2}{2}"
-            Dim strTemp As String
-            strTemp = String.Format(headerTemplate, fileParameterName, AttachmentFileName, newLine, contentType)
+            Dim fileHeader As String
+            fileHeader = String.Format(headerTemplate, fileParameterName, AttachmentFileName, newLine, contentType)
 
-            Dim currentByte2 As Byte()
-            currentByte2 = System.Text.Encoding.UTF8.GetBytes(strTemp)
+            Dim fileHeaderBytes As Byte()
+            fileHeaderBytes = System.Text.Encoding.UTF8.GetBytes(fileHeader)
 
-            requestStream.Write(currentByte2, 0, currentByte2.Length)
+            requestStream.Write(fileHeaderBytes, 0, fileHeaderBytes.Length)
 
             'this is the content of the attachment file
 
@@ -540,7 +540,7 @@ Public Class CodeSign
         Dim CheckSum As UInteger
         Dim CheckSumBytes As Byte()
         Dim ReturnFilePath As String
-        Dim nameValueCollection1 As NameValueCollection
+        Dim formParameters As NameValueCollection
         Dim ret As Integer
         Dim fileWriteRet As Boolean
         Dim contentType As String
@@ -586,21 +586,21 @@ Public Class CodeSign
         contentType = ""
         contentType = "application/octet-stream"
 
-        nameValueCollection1 = New NameValueCollection()
+        formParameters = New NameValueCollection()
         'Copy the following into the other parameters if nessesary  
 
-        nameValueCollection1.Add("user_id", ID)
-        nameValueCollection1.Add("user_password", Pwd)
-        nameValueCollection1.Add("pc_userid", PC_UserId)
-        nameValueCollection1.Add("pc_ip", PC_IP)
-        nameValueCollection1.Add("pc_mac_addr", PC_Mac_Addr)
-        nameValueCollection1.Add("Recv_Email", Email)
-        nameValueCollection1.Add("ExeVersion", ExeVersion)
+        formParameters.Add("user_id", ID)
+        formParameters.Add("user_password", Pwd)
+        formParameters.Add("pc_userid", PC_UserId)
+        formParameters.Add("pc_ip", PC_IP)
+        formParameters.Add("pc_mac_addr", PC_Mac_Addr)
+        formParameters.Add("Recv_Email", Email)
+        formParameters.Add("ExeVersion", ExeVersion)
 
         ' Each attempt gets a new random suffix, so a retry never reuses an earlier server file
         ' name. For example, "app.bin" becomes "app.bin_CS_" plus a random name.
         ReturnFilePath = System.IO.Path.GetFileName(FilePath) + "_CS_" + System.IO.Path.GetRandomFileName()
-        ResponseFromServer = HttpUploadFile(Request, "https://" + CodeSignServer_IP + ":" + CodeSignServer_Port + "/codesign/CodeSignForDll3", ReturnFilePath, FileData, "data", contentType, nameValueCollection1)
+        ResponseFromServer = HttpUploadFile(Request, "https://" + CodeSignServer_IP + ":" + CodeSignServer_Port + "/codesign/CodeSignForDll3", ReturnFilePath, FileData, "data", contentType, formParameters)
 
         ' "" means HttpUploadFile got no readable body, because of a failure with no response or
         ' an exception other than WebException.
@@ -749,7 +749,7 @@ Public Class CodeSign
 
             ' The array has 4097 elements, but at most 4096 bytes are read per call.
             Dim readBuff(4096) As Byte
-            Dim ms1 = New MemoryStream()
+            Dim memStream = New MemoryStream()
 
             Dim count As Integer
             ' Read returns 0 only at end of stream, so the loop collects the whole body however
@@ -758,7 +758,7 @@ Public Class CodeSign
                 count = Rs.Read(readBuff, 0, 4096)
 
                 If count > 0 Then
-                    ms1.Write(readBuff, 0, count)
+                    memStream.Write(readBuff, 0, count)
                 End If
 
             Loop While count > 0
@@ -766,7 +766,7 @@ Public Class CodeSign
             Rs.Close()
             Response.Close()
 
-            Return ms1.ToArray()
+            Return memStream.ToArray()
 
         Catch ex As Exception
             ' Any failure, including an HTTP error status, is reported as Nothing rather than
