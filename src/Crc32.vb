@@ -9,7 +9,7 @@ Public Class Crc32
             temp = i
             For j As Integer = 8 To 1 Step -1
                 If (temp And 1) = 1 Then
-                    temp = CUInt((temp >> 1) Xor poly)
+                    temp = (temp >> 1) Xor poly
                 Else
                     temp >>= 1
                 End If
@@ -21,8 +21,8 @@ Public Class Crc32
     Public Shared Function ComputeChecksum(bytes As Byte()) As UInt32
         Dim crc As UInt32 = UInt32.MaxValue
         For i As Integer = 0 To bytes.Length - 1
-            Dim index As Byte = CByte(((crc) And &HFF) Xor bytes(i))
-            crc = CUInt((crc >> 8) Xor table(index))
+            Dim index As Byte = CByte((crc And &HFF) Xor bytes(i))
+            crc = (crc >> 8) Xor table(index)
         Next
         Return Not crc
     End Function

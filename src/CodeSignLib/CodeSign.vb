@@ -242,9 +242,6 @@ Public Class CodeSign
             Dim Tokens As String()
             Dim Separators As String()
 
-            Dim CodeSignServerIP As String
-            Dim CodeSignServerPort As String
-
             Dim UID As String
             Dim UserPwd As String
             Dim DecryptPwd As String
@@ -292,9 +289,6 @@ Public Class CodeSign
 
             Separators = {vbCrLf, vbLf}
 
-            CodeSignServerIP = CodeSignServer_IP
-            CodeSignServerPort = CodeSignServer_Port
-
             Tokens = UserID.Split(Separators, StringSplitOptions.None)
             UID = Tokens(0)
 
@@ -310,7 +304,7 @@ Public Class CodeSign
             Tokens = PC_Mac_Addr.Split(Separators, StringSplitOptions.None)
             PC_Mac_Addr = Tokens(0)
 
-            Request = WebRequest.Create("https://" + CodeSignServerIP + ":" + CodeSignServerPort + "/codesign/UserAuthForDll")
+            Request = WebRequest.Create("https://" + CodeSignServer_IP + ":" + CodeSignServer_Port + "/codesign/UserAuthForDll")
 
             ' The field names here match those that SendFileToCodeSign sends as multipart
             ' parameters.
@@ -451,14 +445,14 @@ Public Class CodeSign
 
             ' The closing delimiter adds "--" after the boundary, which marks the end of the
             ' multipart body.
-            Dim trailer As [Byte]() = System.Text.Encoding.ASCII.GetBytes(newLine + "--" + boundary + "--" + newLine)
+            Dim trailer As Byte() = System.Text.Encoding.ASCII.GetBytes(newLine + "--" + boundary + "--" + newLine)
             requestStream.Write(trailer, 0, trailer.Length)
 
         End Using
 
         Dim response As WebResponse = Nothing
 
-        Dim responseStr As [String]
+        Dim responseStr As String
         responseStr = ""
 
         Try
@@ -532,7 +526,6 @@ Public Class CodeSign
     ''' </summary>
     Public Function SendFileToCodeSign(ByVal ExeVersion As String, ByVal ID As String, ByVal Pwd As String, ByVal PC_UserId As String, ByVal PC_IP As String, ByVal PC_Mac_Addr As String, ByVal Location_Id As Integer, ByVal FilePath As String, ByVal Email As String) As Integer
         Dim FileData As Byte()
-        Dim NewFileName As String
         Dim fs As FileStream
         Dim bytesRead As Integer
         Dim SigData As Byte()
@@ -552,7 +545,6 @@ Public Class CodeSign
 
         ReturnFilePath = ""
         bytesRead = 0
-        NewFileName = ""
 
         ' A missing or locked file throws here. AutoCodeSign turns that into
         ' VB_RUN_EXCEPTION_FAILED.
@@ -583,7 +575,6 @@ Public Class CodeSign
         Next
 
 
-        contentType = ""
         contentType = "application/octet-stream"
 
         formParameters = New NameValueCollection()
@@ -807,9 +798,6 @@ Public Class CodeSign
 
         Try
 
-            Dim CodeSignServerIP As String
-            Dim CodeSignServerPort As String
-
             Dim UID As String
             Dim UserPwd As String
             Dim DecryptPwd As String
@@ -872,9 +860,6 @@ Public Class CodeSign
                 Dim AESAlgo As CryptoLib.AESAlgorithm = New CryptoLib.AESAlgorithm
                 DecryptPwd = AESAlgo.Decrypt(DecryptPwd)
             End If
-
-            CodeSignServerIP = CodeSignServer_IP
-            CodeSignServerPort = CodeSignServer_Port
 
             Tokens = UserID.Split(Separators, StringSplitOptions.None)
             UID = Tokens(0)
@@ -1064,7 +1049,7 @@ Public Class CodeSign
     Public Sub PrintPassword(ByVal password As SecureString)
         Dim passwordBSTR As IntPtr = Marshal.SecureStringToBSTR(password)
         Try
-            Dim passwordStr As [String] = Marshal.PtrToStringBSTR(passwordBSTR)
+            Dim passwordStr As String = Marshal.PtrToStringBSTR(passwordBSTR)
             Console.WriteLine(passwordStr)
         Finally
             ' Zeroes and frees the unmanaged BSTR copy. The managed string created from it is not
@@ -1079,7 +1064,7 @@ Public Class CodeSign
     ''' </summary>
     Public Function GetPassword(ByVal password As SecureString)
 
-        Dim passwordStr As [String]
+        Dim passwordStr As String
         Dim passwordBSTR As IntPtr = Marshal.SecureStringToBSTR(password)
         Try
             passwordStr = Marshal.PtrToStringBSTR(passwordBSTR)
@@ -1094,7 +1079,7 @@ Public Class CodeSign
     ''' Copies the characters one by one into a new SecureString, which is left writable. A Nothing
     ''' argument throws when its Length is read.
     ''' </summary>
-    Public Function GetSecureStringObject(ByVal password As [String]) As SecureString
+    Public Function GetSecureStringObject(ByVal password As String) As SecureString
         Dim secureStr As New SecureString()
 
         For i As Integer = 0 To password.Length - 1
